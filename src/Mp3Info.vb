@@ -46,7 +46,11 @@ Public Class Mp3Info
     Private bV1Tag As Boolean
     Private bV2Tag As Boolean
 
-    Private instEncoding As New System.Text.ASCIIEncoding
+    Private instEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding(1252)
+
+    Shared Sub New()
+        System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
+    End Sub
 
     Public Function GenerateXml() As String
         Dim LineEnd As String = vbCrLf
@@ -937,7 +941,6 @@ Public Class Mp3Info
         Dim strm As System.IO.FileStream
         Dim fileSize As Int64
         Dim iSize As Int32
-        Dim utf8 As New System.Text.UTF8Encoding()
 
         Dim valString As String
         Dim bVal(4) As Int16
@@ -974,7 +977,7 @@ Public Class Mp3Info
             strm.Close()
 
 
-            valString = System.Text.Encoding.Default.GetString(buff)
+            valString = System.Text.Encoding.GetEncoding(1252).GetString(buff)
 
             iPos = valString.Length
             iPos = -1
@@ -1007,7 +1010,7 @@ Public Class Mp3Info
                         strm.Read(buff, 0, iSize)
                         strm.Close()
 
-                        valString = utf8.GetString(buff)
+                        valString = System.Text.Encoding.GetEncoding(1252).GetString(buff)
 
                     End If
 
@@ -1047,12 +1050,13 @@ Public Class Mp3Info
 
                                     If tagValLen > 64 Then
 
+                                        offSet2 = valString.IndexOf("image/", offSet + 9)
+
+                                        'the picture follows the MIME type's zero, the picture type and the description's zero
                                         ReDim imgBinData(tagValLen)
-                                        Array.Copy(buff, offSet + 22, imgBinData, 0, tagValLen)
+                                        Array.Copy(buff, valString.IndexOf(Chr(0), valString.IndexOf(Chr(0), offSet2) + 2) + 1, imgBinData, 0, tagValLen)
 
                                         sTmp = valString.Substring(offSet + 9, 14)
-
-                                        offSet2 = valString.IndexOf("image/", offSet + 9)
 
                                         sTmp = valString.Substring(offSet2 + 6, 6)
 
@@ -1112,7 +1116,7 @@ Public Class Mp3Info
             End If
 
 
-            iVal = 0
+            iVal = iPos
             err = True
 
             Do
@@ -1216,7 +1220,7 @@ Public Class Mp3Info
 
         For i = numVals - 1 To 0 Step -1
 
-            For j = 0 To 7
+            For j = 0 To 6
                 If (val(i) And 2 ^ j) Then
 
                     retVal += (2 ^ pos)
@@ -1259,7 +1263,7 @@ Public Class Mp3Info
                 sArtist = Trim(Mid(Str1, 34, 30))
                 sAlbum = Trim(Mid(Str1, 64, 30))
                 sYear = Trim(Mid(Str1, 94, 4))
-                sComment = Trim(Mid(Str1, 98, 30))
+                sComment = Trim(Mid(Str1, 98, 28))
 
                 trackVal = Mid(Str1, 127, 1)
                 iVal = Asc(Mid(trackVal, 1, 1))
@@ -1419,7 +1423,6 @@ Public Class Mp3Info
     End Function
 
     Public Sub CheckIfValidInfo()
-        Dim workingDir As String
         Dim fileNameOnly As String
         Dim iPosSlash As Int16
         Dim songTitle As String = ""
@@ -1428,7 +1431,6 @@ Public Class Mp3Info
             'this is an mp3, but no tag information is located. Use filename for title.
 
             iPosSlash = sfileName.LastIndexOfAny("/\")
-            workingDir = sfileName.Substring(0, iPosSlash)
             fileNameOnly = sfileName.Substring(iPosSlash + 1)
 
             fileNameOnly = Left(fileNameOnly, fileNameOnly.Length() - 4)
@@ -1438,7 +1440,7 @@ Public Class Mp3Info
 
             For vS = 0 To sToken.Length - 1
 
-                If Me.IsAllDigits(sToken(vS)) = False Then
+                If Me.IsAllDigits(Trim(sToken(vS))) = False Then
                     songTitle &= Trim(sToken(vS)) & " "
                 End If
             Next

@@ -17,6 +17,94 @@ Public Class Mp3InfoTests
         Return path
     End Function
 
+    Private Shared Function Latin1(ByVal text As String) As Byte()
+        Return System.Text.Encoding.Latin1.GetBytes(text)
+    End Function
+
+    ' ID3v1.1: 30-byte title, artist and album, 4-byte year, 28-byte comment, a zero, track, genre
+    Private Shared Function V1Tag(ByVal title As String, ByVal artist As String, ByVal album As String, ByVal year As String, ByVal comment As String, ByVal track As Byte, ByVal genre As Byte) As Byte()
+        Dim tag(127) As Byte
+        Dim text As Byte() = Latin1("TAG" & title.PadRight(30, Chr(0)) & artist.PadRight(30, Chr(0)) & album.PadRight(30, Chr(0)) & year & comment.PadRight(28, Chr(0)))
+        Array.Copy(text, tag, text.Length)
+        tag(126) = track
+        tag(127) = genre
+        Return tag
+    End Function
+
+    ' An ID3v2.3 frame: its size in plain 32 bits, then two flag bytes
+    Private Shared Function Frame(ByVal id As String, ByVal ParamArray parts()() As Byte) As Byte()
+        Dim data As Byte() = parts.SelectMany(Function(p) p).ToArray()
+        Return Latin1(id).Concat(BitConverter.GetBytes(data.Length).Reverse()).Concat(New Byte() {0, 0}).Concat(data).ToArray()
+    End Function
+
+    Private Shared Function TextFrame(ByVal id As String, ByVal text As String) As Byte()
+        Return Frame(id, New Byte() {0}, Latin1(text))
+    End Function
+
+    ' An ID3v2.3 tag: its size in sync-safe bytes, 7 bits a byte
+    Private Shared Function V2Tag(ByVal ParamArray frames()() As Byte) As Byte()
+        Dim body As Byte() = frames.SelectMany(Function(f) f).ToArray()
+        Dim n As Integer = body.Length
+        Return Latin1("ID3").Concat(New Byte() {3, 0, 0, (n >> 21) And 127, (n >> 14) And 127, (n >> 7) And 127, n And 127}).Concat(body).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub ReadsV1Tag()
+        Dim info As New MP3Info.Mp3Info(NewFile("v1.mp3", Frames(10), V1Tag("Small Song", "Mono Band", "Tiny", "1999", "v1 only", 5, 137)))
+        Assert.True(info.v1TagPresent)
+        Assert.Equal("Small Song", info.title)
+        Assert.Equal("Mono Band", info.artist)
+        Assert.Equal("Tiny", info.album)
+        Assert.Equal("1999", info.year)
+        Assert.Equal("v1 only", info.comment)
+        Assert.Equal("5", info.track)
+        Assert.Equal("Heavy Metal", info.genre)
+    End Sub
+
+    <Fact>
+    Public Sub PrefersV2TagAndFindsAudioAfterIt()
+        ' FF FE passes for an audio frame header; C3 A9 is one character to a UTF-8 decoder
+        Dim tag As Byte() = V2Tag(Frame("PRIV", Latin1("x"), New Byte() {0, &HFF, &HFE, &HC3, &HA9}), TextFrame("TIT2", "Latin Title"), TextFrame("TPE1", "Latin Artist"),
+                                  TextFrame("TALB", "Latin Album"), TextFrame("TYER", "1987"), TextFrame("TRCK", "4"), TextFrame("TCON", "Ambient"),
+                                  Frame("COMM", New Byte() {0, 0, 0, 0, 0}, Latin1("v2 comment")))
+        Dim info As New MP3Info.Mp3Info(NewFile("v2.mp3", tag, Frames(10), V1Tag("Old", "Old", "Old", "1900", "old", 1, 8)))
+        Assert.True(info.v2TagPresent)
+        Assert.Equal(tag.Length - 10, info.V2HeaderSize)
+        Assert.Equal("Latin Title", info.title)
+        Assert.Equal("Latin Title", info.title2)
+        Assert.Equal("Latin Artist", info.artist)
+        Assert.Equal("Latin Album", info.album)
+        Assert.Equal("1987", info.year)
+        Assert.Equal("4", info.track)
+        Assert.Equal("Ambient", info.genre)
+        Assert.Equal("v2 comment", info.comment2)
+        Assert.Equal("Layer III", info.layer)
+        Assert.Equal("128Kbs", info.bitRate)
+    End Sub
+
+    <Fact>
+    Public Sub TakesOutAlbumArtLargerThanTheFirstRead()
+        ' a JPEG's first bytes, then C3 A9 pairs, which a UTF-8 decoder would fold into one character each
+        Dim picture As Byte() = New Byte() {&HFF, &HD8}.Concat(System.Text.Encoding.UTF8.GetBytes(New String("é"c, 35000))).ToArray()
+        Dim tag As Byte() = V2Tag(TextFrame("TIT2", "Cover"), Frame("APIC", New Byte() {0}, Latin1("image/jpeg"), New Byte() {0, 3, 0}, picture), TextFrame("TALB", "After Art"))
+        Dim info As New MP3Info.Mp3Info(NewFile("art.mp3", tag, Frames(10)))
+        Assert.True(info.HasImage)
+        Assert.Equal(picture, info.albumImage.Take(picture.Length))
+        Assert.Equal("After Art", info.album)
+    End Sub
+
+    <Fact>
+    Public Sub NamesUntaggedSongFromBareFileName()
+        Dim path As String = NewFile("07 - Some Artist - Some Song.mp3", Frames(10))
+        Dim before As String = System.IO.Directory.GetCurrentDirectory()
+        Try
+            System.IO.Directory.SetCurrentDirectory(System.IO.Path.GetDirectoryName(path))
+            Assert.Equal("Some Artist Some Song", New MP3Info.Mp3Info("07 - Some Artist - Some Song.mp3").title)
+        Finally
+            System.IO.Directory.SetCurrentDirectory(before)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub WriteV1TagAppendsOnceThenReplaces()
         Dim path As String = NewFile("song.mp3", Frames(10))
@@ -34,6 +122,7 @@ Public Class Mp3InfoTests
         Assert.Equal("Album Two", again.album)
         Assert.Equal("2005", again.year)
         Assert.Equal("7", again.track)
+        Assert.Equal("other", again.comment)
         Assert.Equal("Jazz", again.genre)
     End Sub
 
