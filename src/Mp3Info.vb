@@ -60,32 +60,32 @@ Public Class Mp3Info
         sXml = sXml & LineEnd & vbTab & "<sfileName>" + sfileName + "</sfileName>"
         sXml = sXml & LineEnd & vbTab & "<sArtist>" + sArtist + "</sArtist>"
         sXml = sXml & LineEnd & vbTab & "<sAlbum>" + sAlbum + "</sAlbum>"
-        sXml = sXml & LineEnd & vbTab & "<sTitle>" + sTitle + "/<sTitle>"
-        sXml = sXml & LineEnd & vbTab & "<sYear>" + sYear + "/<sYear>"
-        sXml = sXml & LineEnd & vbTab & "<sComment>" + sComment + "/<sComment>"
-        sXml = sXml & LineEnd & vbTab & "<sGenre>" + sGenre + "/<sGenre>"
-        sXml = sXml & LineEnd & vbTab & "<sTrack>" + sTrack + "/<sTrack>"
-        sXml = sXml & LineEnd & vbTab & "<s2fileName>" + s2fileName + "/<s2fileName>"
-        sXml = sXml & LineEnd & vbTab & "<s2Artist>" + s2Artist + "/<s2Artist>"
-        sXml = sXml & LineEnd & vbTab & "<s2Album>" + s2Album + "/<s2Album>"
-        sXml = sXml & LineEnd & vbTab & "<s2Title>" + s2Title + "/<s2Title>"
-        sXml = sXml & LineEnd & vbTab & "<s2Year>" + s2Year + "/<s2Year>"
-        sXml = sXml & LineEnd & vbTab & "<s2Comment>" + s2Comment + "/<s2Comment>"
-        sXml = sXml & LineEnd & vbTab & "<s2Genre>" + s2Genre + "/<s2Genre>"
-        sXml = sXml & LineEnd & vbTab & "<s2Track>" + s2Track + "/<s2Track>"
-        sXml = sXml & LineEnd & vbTab & "<iAudioVer>" + iAudioVer.ToString + "/<iAudioVer>"
-        sXml = sXml & LineEnd & vbTab & "<iLayer>" + iLayer.ToString + "/<sTitle>"
-        sXml = sXml & LineEnd & vbTab & "<iBitRate>" + iBitRate.ToString + "/<iBitRate>"
-        sXml = sXml & LineEnd & vbTab & "<iChannelMode>" + iChannelMode.ToString + "/<iChannelMode>"
-        sXml = sXml & LineEnd & vbTab & "<iSampleRate>" + iSampleRate.ToString + "/<iSampleRate>"
-        sXml = sXml & LineEnd & vbTab & "<bPadding>" + bPadding.ToString + "/<bPadding>"
-        sXml = sXml & LineEnd & vbTab & "<bCopyRight>" + bCopyRight.ToString + "/<bCopyRight>"
-        sXml = sXml & LineEnd & vbTab & "<ihdrSize>" + ihdrSize.ToString + "/<ihdrSize>"
-        sXml = sXml & LineEnd & vbTab & "<bImageExists>" + bImageExists.ToString + "/<bImageExists>"
-        sXml = sXml & LineEnd & vbTab & "<iFrameSize>" + iFrameSize.ToString + "/<iFrameSize>"
-        sXml = sXml & LineEnd & vbTab & "<iPlayTime>" + iPlayTime.ToString + "/<iPlayTime>"
-        sXml = sXml & LineEnd & vbTab & "<bV1Tag>" + bV1Tag.ToString + "/<bV1Tag>"
-        sXml = sXml & LineEnd & vbTab & "<bV2Tag>" + bV2Tag.ToString + "/<bV2Tag>"
+        sXml = sXml & LineEnd & vbTab & "<sTitle>" + sTitle + "</sTitle>"
+        sXml = sXml & LineEnd & vbTab & "<sYear>" + sYear + "</sYear>"
+        sXml = sXml & LineEnd & vbTab & "<sComment>" + sComment + "</sComment>"
+        sXml = sXml & LineEnd & vbTab & "<sGenre>" + sGenre + "</sGenre>"
+        sXml = sXml & LineEnd & vbTab & "<sTrack>" + sTrack + "</sTrack>"
+        sXml = sXml & LineEnd & vbTab & "<s2fileName>" + s2fileName + "</s2fileName>"
+        sXml = sXml & LineEnd & vbTab & "<s2Artist>" + s2Artist + "</s2Artist>"
+        sXml = sXml & LineEnd & vbTab & "<s2Album>" + s2Album + "</s2Album>"
+        sXml = sXml & LineEnd & vbTab & "<s2Title>" + s2Title + "</s2Title>"
+        sXml = sXml & LineEnd & vbTab & "<s2Year>" + s2Year + "</s2Year>"
+        sXml = sXml & LineEnd & vbTab & "<s2Comment>" + s2Comment + "</s2Comment>"
+        sXml = sXml & LineEnd & vbTab & "<s2Genre>" + s2Genre + "</s2Genre>"
+        sXml = sXml & LineEnd & vbTab & "<s2Track>" + s2Track + "</s2Track>"
+        sXml = sXml & LineEnd & vbTab & "<iAudioVer>" + iAudioVer.ToString + "</iAudioVer>"
+        sXml = sXml & LineEnd & vbTab & "<iLayer>" + iLayer.ToString + "</iLayer>"
+        sXml = sXml & LineEnd & vbTab & "<iBitRate>" + iBitRate.ToString + "</iBitRate>"
+        sXml = sXml & LineEnd & vbTab & "<iChannelMode>" + iChannelMode.ToString + "</iChannelMode>"
+        sXml = sXml & LineEnd & vbTab & "<iSampleRate>" + iSampleRate.ToString + "</iSampleRate>"
+        sXml = sXml & LineEnd & vbTab & "<bPadding>" + bPadding.ToString + "</bPadding>"
+        sXml = sXml & LineEnd & vbTab & "<bCopyRight>" + bCopyRight.ToString + "</bCopyRight>"
+        sXml = sXml & LineEnd & vbTab & "<ihdrSize>" + ihdrSize.ToString + "</ihdrSize>"
+        sXml = sXml & LineEnd & vbTab & "<bImageExists>" + bImageExists.ToString + "</bImageExists>"
+        sXml = sXml & LineEnd & vbTab & "<iFrameSize>" + iFrameSize.ToString + "</iFrameSize>"
+        sXml = sXml & LineEnd & vbTab & "<iPlayTime>" + iPlayTime.ToString + "</iPlayTime>"
+        sXml = sXml & LineEnd & vbTab & "<bV1Tag>" + bV1Tag.ToString + "</bV1Tag>"
+        sXml = sXml & LineEnd & vbTab & "<bV2Tag>" + bV2Tag.ToString + "</bV2Tag>"
 
         sXml = sXml & LineEnd & vbTab & "</MP3Info>" & LineEnd
         Return sXml
@@ -178,7 +178,16 @@ Public Class Mp3Info
 
     Public ReadOnly Property audioVer() As String
         Get
-            Return ""
+            Select Case iAudioVer
+                Case 3
+                    Return "MPEG Version 1"
+                Case 2
+                    Return "MPEG Version 2"
+                Case 0
+                    Return "MPEG Version 2.5"
+                Case Else
+                    Return "Undefined"
+            End Select
         End Get
     End Property
 
@@ -1295,7 +1304,7 @@ Public Class Mp3Info
         'Layer 2 and 3, 8, 16, 24, 32, 40, 48, 56, 64, 80, 96, 112, 128, 144, 160
 
 
-        If (iAudioVer And -1) <> 0 Then  'MPEG 1
+        If iAudioVer = 3 Then  'MPEG 1
 
             Select Case (iLayer)
                 Case 3 'I
@@ -1340,7 +1349,7 @@ Public Class Mp3Info
                     x = 1
             End Select
 
-        ElseIf (iAudioVer And -1) <> 0 Then 'MPEG 2
+        ElseIf iAudioVer = 2 Then 'MPEG 2
 
             Select Case (iLayer)
                 Case 3 'I
@@ -1358,25 +1367,25 @@ Public Class Mp3Info
                         Case 4
                             x = 32
                         Case 5
-                            x = 64
+                            x = 40
                         Case 6
-                            x = 80
+                            x = 48
                         Case 7
                             x = 56
                         Case 8
                             x = 64
                         Case 9
-                            x = 128
+                            x = 80
                         Case 10
-                            x = 160
+                            x = 96
                         Case 11
                             x = 112
                         Case 12
                             x = 128
                         Case 13
-                            x = 256
+                            x = 144
                         Case 14
-                            x = 320
+                            x = 160
                         Case Else
                             x = 1
                     End Select
@@ -1394,7 +1403,7 @@ Public Class Mp3Info
 
         Dim x As Int32
 
-        If (iAudioVer And -1) <> 0 Then  'MPEG 1
+        If iAudioVer = 3 Then  'MPEG 1
             Select Case (iSampleRate)
                 Case 0
                     x = 44100
@@ -1405,7 +1414,7 @@ Public Class Mp3Info
                 Case Else
                     x = -1
             End Select
-        ElseIf (iAudioVer And -1) <> 0 Then 'MPEG2
+        ElseIf iAudioVer = 2 Then 'MPEG2
             Select Case (iSampleRate)
                 Case 0
                     x = 22050

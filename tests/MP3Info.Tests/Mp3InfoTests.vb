@@ -83,6 +83,36 @@ Public Class Mp3InfoTests
     End Sub
 
     <Fact>
+    Public Sub ReadsMpeg1AndMpeg2AudioHeaders()
+        Dim mpeg1 As New MP3Info.Mp3Info(NewFile("mpeg1.mp3", Frames(77)))
+        Assert.Equal("MPEG Version 1", mpeg1.audioVer)
+        Assert.Equal("Layer III", mpeg1.layer)
+        Assert.Equal("128Kbs", mpeg1.bitRate)
+        Assert.Equal("44100 Hz", mpeg1.frequency)
+        Assert.Equal("Joint Stereo", mpeg1.stereoMode)
+        Assert.False(mpeg1.copyright)
+        Assert.Equal(2, mpeg1.playTime)
+
+        ' FF F3 50 CC: MPEG-2 Layer III, 40 kbps, 22050 Hz, mono, copyrighted; 10,000 bytes play 2 s
+        Dim mpeg2 As New MP3Info.Mp3Info(NewFile("mpeg2.mp3", New Byte() {&HFF, &HF3, &H50, &HCC}, New Byte(9995) {}))
+        Assert.Equal("MPEG Version 2", mpeg2.audioVer)
+        Assert.Equal("Layer III", mpeg2.layer)
+        Assert.Equal("40Kbs", mpeg2.bitRate)
+        Assert.Equal("22050 Hz", mpeg2.frequency)
+        Assert.Equal("Mono", mpeg2.stereoMode)
+        Assert.True(mpeg2.copyright)
+        Assert.Equal(2, mpeg2.playTime)
+    End Sub
+
+    <Fact>
+    Public Sub GeneratesXmlThatParses()
+        Dim info As New MP3Info.Mp3Info(NewFile("xml.mp3", Frames(10), V1Tag("Small Song", "Mono Band", "Tiny", "1999", "v1 only", 5, 8)))
+        Dim xml As XElement = XElement.Parse(info.GenerateXml())
+        Assert.Equal("Small Song", xml.Element("sTitle").Value.Trim())
+        Assert.Equal("1", xml.Element("iLayer").Value)
+    End Sub
+
+    <Fact>
     Public Sub TakesOutAlbumArtLargerThanTheFirstRead()
         ' a JPEG's first bytes, then C3 A9 pairs, which a UTF-8 decoder would fold into one character each
         Dim picture As Byte() = New Byte() {&HFF, &HD8}.Concat(System.Text.Encoding.UTF8.GetBytes(New String("é"c, 35000))).ToArray()
