@@ -640,6 +640,9 @@ Public Class Mp3Info
         iSampleRate = -1
         bV2Tag = False
         bV1Tag = False
+        ihdrSize = 0
+        imgBinData = Nothing
+        bImageExists = False
 
     End Sub
 
@@ -1035,7 +1038,7 @@ Public Class Mp3Info
                         Next
 
                         If sLoopVal <> "APIC" Then
-                            tagValLen = PaddedByteVal(bVal, 4)
+                            tagValLen = If(hdrVer = 4, PaddedByteVal(bVal, 4), StraightValue(bVal, 4))
 
                             '"APIC" can be any size (for the image), so we check for the length of image later
 
@@ -1047,11 +1050,11 @@ Public Class Mp3Info
                             End If
 
                         Else
-                            tagValLen = StraightValue(bVal, 4)
+                            tagValLen = If(hdrVer = 4, PaddedByteVal(bVal, 4), StraightValue(bVal, 4))
                         End If
 
-                        If tagVal <> Nothing Then
-                            tagVal = tagVal.Trim()
+                        If tagVal <> Nothing Or sLoopVal = "APIC" Then
+                            tagVal = Trim(tagVal)
 
                             Select Case (sLoopVal)
 
@@ -1259,8 +1262,6 @@ Public Class Mp3Info
             fstm.Seek(fSize - 128, IO.SeekOrigin.Begin)
             fstm.Read(v1Hdr, 0, 128)
 
-            fstm.Close()
-
             Str1 = instEncoding.GetString(v1Hdr)
 
             Str1 = Str1.Replace(Chr(0), " "c)
@@ -1287,6 +1288,8 @@ Public Class Mp3Info
         Catch ex As Exception
             Throw New System.Exception(ex.Message)
 
+        Finally
+            If Not fstm Is Nothing Then fstm.Close()
         End Try
     End Sub
 
@@ -1516,19 +1519,19 @@ Public Class Mp3Info
         Array.Copy(bVal, 0, buff, 0, bVal.Length)
 
         bVal = instEncoding.GetBytes(sTitle)
-        Array.Copy(bVal, 0, buff, 3, bVal.Length)
+        Array.Copy(bVal, 0, buff, 3, Math.Min(bVal.Length, 30))
 
         bVal = instEncoding.GetBytes(sArtist)
-        Array.Copy(bVal, 0, buff, 33, bVal.Length)
+        Array.Copy(bVal, 0, buff, 33, Math.Min(bVal.Length, 30))
 
         bVal = instEncoding.GetBytes(sAlbum)
-        Array.Copy(bVal, 0, buff, 63, bVal.Length)
+        Array.Copy(bVal, 0, buff, 63, Math.Min(bVal.Length, 30))
 
         bVal = instEncoding.GetBytes(sYear)
-        Array.Copy(bVal, 0, buff, 93, bVal.Length)
+        Array.Copy(bVal, 0, buff, 93, Math.Min(bVal.Length, 4))
 
         bVal = instEncoding.GetBytes(sComment)
-        Array.Copy(bVal, 0, buff, 97, bVal.Length)
+        Array.Copy(bVal, 0, buff, 97, Math.Min(bVal.Length, 28))
 
         buff(126) = Val(sTrack)
         buff(127) = GetGenreVal(sGenre)
@@ -1554,12 +1557,13 @@ Public Class Mp3Info
             Str1 = instEncoding.GetString(buff)
 
             fstm.Write(buff, 0, 128)
-            fstm.Close()
-            Return False
+            Return True
         Catch ex As Exception
 
             Throw New System.Exception(ex.Message)
 
+        Finally
+            If Not fstm Is Nothing Then fstm.Close()
         End Try
 
 

@@ -41,11 +41,14 @@ Public Class Mp3InfoTests
         Return Frame(id, New Byte() {0}, Latin1(text))
     End Function
 
-    ' An ID3v2.3 tag: its size in sync-safe bytes, 7 bits a byte
-    Private Shared Function V2Tag(ByVal ParamArray frames()() As Byte) As Byte()
+    ' A size in sync-safe bytes, 7 bits a byte, as in a tag's header and in an ID3v2.4 frame
+    Private Shared Function SyncSafe(ByVal n As Integer) As Byte()
+        Return New Byte() {(n >> 21) And 127, (n >> 14) And 127, (n >> 7) And 127, n And 127}
+    End Function
+
+    Private Shared Function V2Tag(ByVal version As Byte, ByVal ParamArray frames()() As Byte) As Byte()
         Dim body As Byte() = frames.SelectMany(Function(f) f).ToArray()
-        Dim n As Integer = body.Length
-        Return Latin1("ID3").Concat(New Byte() {3, 0, 0, (n >> 21) And 127, (n >> 14) And 127, (n >> 7) And 127, n And 127}).Concat(body).ToArray()
+        Return Latin1("ID3").Concat(New Byte() {version, 0, 0}).Concat(SyncSafe(body.Length)).Concat(body).ToArray()
     End Function
 
     <Fact>
@@ -63,8 +66,8 @@ Public Class Mp3InfoTests
 
     <Fact>
     Public Sub PrefersV2TagAndFindsAudioAfterIt()
-        ' FF FE passes for an audio frame header; C3 A9 is one character to a UTF-8 decoder
-        Dim tag As Byte() = V2Tag(Frame("PRIV", Latin1("x"), New Byte() {0, &HFF, &HFE, &HC3, &HA9}), TextFrame("TIT2", "Latin Title"), TextFrame("TPE1", "Latin Artist"),
+        ' FF FE passes for an audio frame header; C3 A9 is one character to a UTF-8 decoder; the frame is over 127 bytes
+        Dim tag As Byte() = V2Tag(3, Frame("PRIV", Latin1("x"), New Byte() {0, &HFF, &HFE, &HC3, &HA9}, New Byte(199) {}), TextFrame("TIT2", "Latin Title"), TextFrame("TPE1", "Latin Artist"),
                                   TextFrame("TALB", "Latin Album"), TextFrame("TYER", "1987"), TextFrame("TRCK", "4"), TextFrame("TCON", "Ambient"),
                                   Frame("COMM", New Byte() {0, 0, 0, 0, 0}, Latin1("v2 comment")))
         Dim info As New MP3Info.Mp3Info(NewFile("v2.mp3", tag, Frames(10), V1Tag("Old", "Old", "Old", "1900", "old", 1, 8)))
@@ -116,11 +119,18 @@ Public Class Mp3InfoTests
     Public Sub TakesOutAlbumArtLargerThanTheFirstRead()
         ' a JPEG's first bytes, then C3 A9 pairs, which a UTF-8 decoder would fold into one character each
         Dim picture As Byte() = New Byte() {&HFF, &HD8}.Concat(System.Text.Encoding.UTF8.GetBytes(New String("é"c, 35000))).ToArray()
-        Dim tag As Byte() = V2Tag(TextFrame("TIT2", "Cover"), Frame("APIC", New Byte() {0}, Latin1("image/jpeg"), New Byte() {0, 3, 0}, picture), TextFrame("TALB", "After Art"))
-        Dim info As New MP3Info.Mp3Info(NewFile("art.mp3", tag, Frames(10)))
+        ' an ID3v2.4 tag, its picture the first frame
+        Dim apic As Byte() = Frame("APIC", New Byte() {0}, Latin1("image/jpeg"), New Byte() {0, 3, 0}, picture)
+        Array.Copy(SyncSafe(apic.Length - 10), 0, apic, 4, 4)
+        Dim info As New MP3Info.Mp3Info()
+        info.fileName = NewFile("art.mp3", V2Tag(4, apic, TextFrame("TALB", "After Art")), Frames(10))
         Assert.True(info.HasImage)
         Assert.Equal(picture, info.albumImage.Take(picture.Length))
         Assert.Equal("After Art", info.album)
+
+        info.fileName = NewFile("plain.mp3", Frames(10))
+        Assert.False(info.HasImage)
+        Assert.Equal(0, info.V2HeaderSize)
     End Sub
 
     <Fact>
@@ -154,6 +164,14 @@ Public Class Mp3InfoTests
         Assert.Equal("7", again.track)
         Assert.Equal("other", again.comment)
         Assert.Equal("Jazz", again.genre)
+
+        ' each field keeps to its own bytes
+        info.WriteV1Tag(New String("t"c, 40), "Album", "Band", "3", "2020", "Rock", New String("c"c, 40))
+        again = New MP3Info.Mp3Info(path)
+        Assert.Equal(New String("t"c, 30), again.title)
+        Assert.Equal("Band", again.artist)
+        Assert.Equal(New String("c"c, 28), again.comment)
+        Assert.Equal("3", again.track)
     End Sub
 
     <Fact>
