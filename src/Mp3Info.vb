@@ -1,7 +1,6 @@
 Public Class Mp3Info
 
     Private buff() As Byte
-    Private currOffset As Integer
     Private statusMsg As String
 
 
@@ -966,7 +965,6 @@ Public Class Mp3Info
         Dim tagValLen As Int64
         Dim sLoopVal As String
         Dim hdrExtendedFlag As Int16
-        Dim iHdrBegin As Int32
 
         Dim offSet2 As Int32
         Dim iPos As Int32
@@ -984,14 +982,12 @@ Public Class Mp3Info
                 iSize = 69632
             End If
             ReDim buff(iSize)
-            currOffset = 0
             strm.Read(buff, 0, iSize)
             strm.Close()
 
 
-            valString = System.Text.Encoding.GetEncoding(1252).GetString(buff)
+            valString = instEncoding.GetString(buff)
 
-            iPos = valString.Length
             iPos = -1
 
             iPos = valString.IndexOf("ID3", iPos + 1)
@@ -1022,12 +1018,11 @@ Public Class Mp3Info
                         strm.Read(buff, 0, iSize)
                         strm.Close()
 
-                        valString = System.Text.Encoding.GetEncoding(1252).GetString(buff)
+                        valString = instEncoding.GetString(buff)
 
                     End If
 
-                    iHdrBegin = iPos + 11
-                    offSet = iHdrBegin
+                    offSet = iPos + 11
 
                     Do
 
@@ -1067,8 +1062,6 @@ Public Class Mp3Info
                                         'the picture follows the MIME type's zero, the picture type and the description's zero
                                         ReDim imgBinData(tagValLen)
                                         Array.Copy(buff, valString.IndexOf(Chr(0), valString.IndexOf(Chr(0), offSet2) + 2) + 1, imgBinData, 0, tagValLen)
-
-                                        sTmp = valString.Substring(offSet + 9, 14)
 
                                         sTmp = valString.Substring(offSet2 + 6, 6)
 
@@ -1553,8 +1546,6 @@ Public Class Mp3Info
             Else
                 fstm.Seek(fSize, IO.SeekOrigin.Begin)
             End If
-
-            Str1 = instEncoding.GetString(buff)
 
             fstm.Write(buff, 0, 128)
             Return True
