@@ -963,7 +963,7 @@ Public Class Mp3Info
         Dim hdrVer As Int16
         Dim tagVal As String
         Dim tagValLen As Int64
-        Dim sLoopVal As String
+        Dim sFrameId As String
         Dim hdrExtendedFlag As Int16
 
         Dim offSet2 As Int32
@@ -1026,18 +1026,18 @@ Public Class Mp3Info
 
                     Do
 
-                        sLoopVal = Mid(valString, offSet, 4)
+                        sFrameId = Mid(valString, offSet, 4)
 
                         For vT = 3 To 0 Step -1
                             bVal(vT) = Asc(Mid(valString, offSet + 4 + vT, 1))
                         Next
 
-                        If sLoopVal <> "APIC" Then
+                        If sFrameId <> "APIC" Then
                             tagValLen = If(hdrVer = 4, PaddedByteVal(bVal, 4), StraightValue(bVal, 4))
 
                             '"APIC" can be any size (for the image), so we check for the length of image later
 
-                            If tagValLen > 4096 And Not sLoopVal = "APIC" Then
+                            If tagValLen > 4096 And Not sFrameId = "APIC" Then
                                 iPos = -1
                                 Exit Do
                             Else
@@ -1048,10 +1048,10 @@ Public Class Mp3Info
                             tagValLen = If(hdrVer = 4, PaddedByteVal(bVal, 4), StraightValue(bVal, 4))
                         End If
 
-                        If tagVal <> Nothing Or sLoopVal = "APIC" Then
+                        If tagVal <> Nothing Or sFrameId = "APIC" Then
                             tagVal = Trim(tagVal)
 
-                            Select Case (sLoopVal)
+                            Select Case (sFrameId)
 
                                 Case "APIC"
 
@@ -1244,7 +1244,7 @@ Public Class Mp3Info
         Dim fSize As Int32
         Dim fstm As System.IO.FileStream
         Dim v1Hdr(256) As Byte
-        Dim Str1 As String
+        Dim v1HdrText As String
         Dim trackVal As String
         Dim iVal As Int16
         Try
@@ -1255,27 +1255,27 @@ Public Class Mp3Info
             fstm.Seek(fSize - 128, IO.SeekOrigin.Begin)
             fstm.Read(v1Hdr, 0, 128)
 
-            Str1 = instEncoding.GetString(v1Hdr)
+            v1HdrText = instEncoding.GetString(v1Hdr)
 
-            Str1 = Str1.Replace(Chr(0), " "c)
+            v1HdrText = v1HdrText.Replace(Chr(0), " "c)
 
-            If Mid(Str1, 1, 3) = "TAG" Then
+            If Mid(v1HdrText, 1, 3) = "TAG" Then
                 bV1Tag = True
                 'Collect tag Information
-                sTitle = Mid(Str1, 4, 30)
-                sArtist = Trim(Mid(Str1, 34, 30))
-                sAlbum = Trim(Mid(Str1, 64, 30))
-                sYear = Trim(Mid(Str1, 94, 4))
-                sComment = Trim(Mid(Str1, 98, 28))
+                sTitle = Mid(v1HdrText, 4, 30)
+                sArtist = Trim(Mid(v1HdrText, 34, 30))
+                sAlbum = Trim(Mid(v1HdrText, 64, 30))
+                sYear = Trim(Mid(v1HdrText, 94, 4))
+                sComment = Trim(Mid(v1HdrText, 98, 28))
 
-                trackVal = Mid(Str1, 127, 1)
+                trackVal = Mid(v1HdrText, 127, 1)
                 iVal = Asc(Mid(trackVal, 1, 1))
                 sTrack = iVal.ToString()
                 If sTrack = "32" Then
                     sTrack = "0"
                 End If
 
-                sGenre = CStr(Asc(Mid(Str1, 128, 1)))
+                sGenre = CStr(Asc(Mid(v1HdrText, 128, 1)))
 
             End If
         Catch ex As Exception
@@ -1501,7 +1501,7 @@ Public Class Mp3Info
 
     Public Function WriteV1Tag(ByVal sTitle As String, ByVal sAlbum As String, ByVal sArtist As String, ByVal sTrack As String, ByVal sYear As String, ByVal sGenre As String, ByVal sComment As String) As Boolean
         Dim v1Hdr(256) As Byte
-        Dim Str1 As String
+        Dim v1HdrText As String
         Dim fSize As Int32
 
         Dim fstm As System.IO.FileStream
@@ -1539,9 +1539,9 @@ Public Class Mp3Info
             fstm.Seek(fSize - 128, IO.SeekOrigin.Begin)
             fstm.Read(v1Hdr, 0, 128)
 
-            Str1 = instEncoding.GetString(v1Hdr)
+            v1HdrText = instEncoding.GetString(v1Hdr)
 
-            If Mid(Str1, 1, 3) = "TAG" Then
+            If Mid(v1HdrText, 1, 3) = "TAG" Then
                 fstm.Seek(fSize - 128, IO.SeekOrigin.Begin)
             Else
                 fstm.Seek(fSize, IO.SeekOrigin.Begin)
